@@ -82,7 +82,7 @@ Public Class clsJFLtoIceDOCX
             sImgPath = GetMyDaldarixDesktopImageLibraryFolder() & "\" & sImgFile
 
             '' use the doc filename if not in library
-            If Not File.Exists(sImgPath) And _sSource <> "" Then sImgPath = Path.GetDirectoryName(_sSource) & "\" & sImgFile
+            If Not File.Exists(sImgPath) And _SourceJFL <> "" Then sImgPath = Path.GetDirectoryName(_SourceJFL) & "\" & sImgFile
 
 
             If sjpg = "MapJPG" Then
@@ -520,6 +520,7 @@ Public Class clsJFLtoIceDOCX
         Dim sClass As String
         Dim sExportFolder As String
 
+        _SourceJFL = sJFL
         sExportFolder = Path.GetDirectoryName(sDOCX) & "\" & Path.GetFileNameWithoutExtension(sDOCX) & "_Files"
 
         Dim iForms As Integer = 0
@@ -1380,8 +1381,8 @@ Public Class clsJFLtoIceDOCX
         Dim iCrewFieldCount As Integer = 0
 
         '' Crew section 1
-        iCrewFieldCount += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 0, 10, "BRIRERA High Exposure Pole", "#12,X,Y,Comments,Photo1+Photo2+Photo3,PoleNumber,Access,NoAccessReason", "Access:""No""", bOKToProcess:=True)
-        iCrewFieldCount += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 0, 9, "Replace Pole", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3,ScantrepoPole,ReplacementPoleCode,XarmDesc,DiscOrPin,InsulatorQuantity", "ScantrepoPole:""No""", bOKToProcess:=Not bICE)
+        iCrewFieldCount += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 0, 10, "BRIRERA High Exposure Pole", "#12,X,Y,Comments,Photo1+Photo2+Photo3,PoleNumber,Access,NoAccessReason", "Access"":""No""", bOKToProcess:=True)
+        iCrewFieldCount += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 0, 9, "Replace Pole", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3,ScantrepoPole,ReplacementPoleCode,XarmDesc,DiscOrPin,InsulatorQuantity", "ScantrepoPole"":""No""", bOKToProcess:=Not bICE)
         iCrewFieldCount += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 0, 8, "Others", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3,OtherAction", "")
         iCrewFieldCount += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 0, 7, "LV Run Through", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3", "")
         iCrewFieldCount += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 0, 6, "Damaged Conductor", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3,ConductorSolution,ConductorType,RepairConductor,MetresToRepair", "")
@@ -1407,7 +1408,7 @@ Public Class clsJFLtoIceDOCX
         'Scantrepo section 4 
         Dim iScantrepoFieldCount As Integer = 0
         If Not bICE Then
-            iScantrepoFieldCount += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 3, 0, "Replace Pole", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3,ScantrepoPole,ReplacementPoleCode,XarmDesc,DiscOrPin,InsulatorQuantity", "ScantrepoPole:""Yes""")
+            iScantrepoFieldCount += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 3, 0, "Replace Pole", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3,ScantrepoPole,ReplacementPoleCode,XarmDesc,DiscOrPin,InsulatorQuantity", "ScantrepoPole"":""Yes""")
         End If
 
 
