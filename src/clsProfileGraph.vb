@@ -317,7 +317,8 @@ Public Class clsProfileGraph
 
         g.Dispose()
         ' With no format given, Image.Save does not pick the encoder from the file extension.
-        bmp.Save(sJPG)
+        ' GDI+ under Mono takes the name as it is: the full path turns backslashes into separators.
+        bmp.Save(IO.Path.GetFullPath(sJPG))
         Return True
     End Function
 
