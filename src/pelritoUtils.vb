@@ -41,7 +41,7 @@ Public Module pelritoUtils
         Dim sLines() As String = File.ReadAllLines(sFile)
         If iLine >= 0 Then sLines = sLines.Skip(iLine).Take(1).ToArray
         For Each sLine In sLines
-            If sLine.StartsWith(sKey & "=") Then Return sLine.Substring(sKey.Length + 1).Trim
+            If sLine.StartsWith(sKey & "=") Then Return sLine.Substring(sKey.Length + 1)
         Next
         Return ""
     End Function
@@ -115,7 +115,6 @@ Public Module pelritoUtils
 
     ''' <summary>The value of a field of a job file line; "" when absent.</summary>
     Public Function ExtractJSONfield(sName As String, sLine As String) As String
-        If sLine Is Nothing Then Return ""
         For Each pair In ReadJSONPairs(sLine)
             If pair.Key = sName Then Return pair.Value
         Next

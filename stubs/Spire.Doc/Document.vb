@@ -133,6 +133,12 @@ Namespace Spire.Doc
                 Next
                 last.InsertBeforeSelf(copy)
             Next
+            ' each picture keeps an id of its own in the joined document
+            Dim number As UInteger = 0
+            For Each picture In Body.Descendants(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.DocProperties)()
+                number += 1UI
+                picture.Id = number
+            Next
         End Sub
 
         Private Const RelationshipsNamespace As String = "http://schemas.openxmlformats.org/officeDocument/2006/relationships"
