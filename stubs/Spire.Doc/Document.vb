@@ -275,7 +275,8 @@ Namespace Spire.Doc
             Get
                 Dim e As OpenXmlElement = Element.NextSibling()
                 While e IsNot Nothing AndAlso Not Section.IsMarker(e)
-                    If Wrap(e) IsNot Nothing Then Return Wrap(e)
+                    Dim found As DocumentObject = Wrap(e)
+                    If found IsNot Nothing Then Return found
                     e = e.NextSibling()
                 End While
                 Return Nothing
