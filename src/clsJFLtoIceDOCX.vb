@@ -45,8 +45,10 @@ Public Class clsJFLtoIceDOCX
     Private Function LoadImageFromFileNoLocking(ByVal sPath As String) As System.Drawing.Image
         Dim bytes As Byte() = File.ReadAllBytes(sPath)
         Using stream As New IO.MemoryStream(bytes)
-            Dim img As System.Drawing.Image = System.Drawing.Image.FromStream(stream)
-            Return img
+            Using img As System.Drawing.Image = System.Drawing.Image.FromStream(stream)
+                ' the copy no longer needs the stream, which GDI+ reads for the image's whole life
+                Return New Bitmap(img)
+            End Using
         End Using
     End Function
     Private Function UpDateParagraphText(myPara As Paragraph, sJSON As String) As String
@@ -124,19 +126,20 @@ Public Class clsJFLtoIceDOCX
                 myPara.Text = ""
 
                 Dim bytes As Byte() = File.ReadAllBytes(sImgPath)
-                Dim bmpPhoto As Bitmap = New Bitmap(LoadImageFromFileNoLocking(sImgPath))
+                Dim bmpPhoto As Bitmap = LoadImageFromFileNoLocking(sImgPath)
                 If iPhotoScale <> 1 Then
                     Dim resized As Bitmap = New Bitmap(bmpPhoto.Width, CInt(bmpPhoto.Height * iPhotoScale))
                     Dim g As Graphics = Graphics.FromImage(resized)
                     g.DrawImage(bmpPhoto, 0, 0, bmpPhoto.Width, bmpPhoto.Height) '' this renders resized bitmap.
                     g.Dispose()
                     bmpPhoto.Dispose()
-                    bmpPhoto = resized.Clone
+                    bmpPhoto = resized
                 End If
 
                 Dim imgPic1 As DocPicture = myPara.AppendPicture(bytes)
                 imgPic1.Height = iImgWidth
                 imgPic1.Width = (iImgWidth * bmpPhoto.Width) / bmpPhoto.Height
+                bmpPhoto.Dispose()
             Else
                 myPara.Text = ""
             End If
@@ -458,7 +461,7 @@ Public Class clsJFLtoIceDOCX
         Dim sToken As String
         sToken = ExtractJSONfield(sFolder, sJSN)
 
-        Return sPrefix & sToken
+        Return sPrefix & sToken & getCSVField(2, sSPECIFICExportFolder, "{")
 
     End Function
 
@@ -568,7 +571,12 @@ Public Class clsJFLtoIceDOCX
                 sSPECIFICFilenameField = sSPECIFICFilenameField.Replace("+Date", "")
             End If
 
-            If sSPECIFICExportFolder.Contains("{") Then sSPECIFICExportFolder = ReplaceFieldToken(sSPECIFICExportFolder, sLine)
+            If sSPECIFICExportFolder.Contains("{") Then
+                ' a field value may not take the folder out of the configured one
+                Dim sConfiguredFolder As String = Path.GetDirectoryName(getCSVField(0, sSPECIFICExportFolder, "{"))
+                sSPECIFICExportFolder = ReplaceFieldToken(sSPECIFICExportFolder, sLine)
+                If Not IsInsideFolder(sConfiguredFolder, sSPECIFICExportFolder) Then Continue Do
+            End If
 
             _sExportFolder = sSPECIFICExportFolder
             _myExportHelper.ReadJPGOptions(sSPECIFICExportFolder)
@@ -580,6 +588,7 @@ Public Class clsJFLtoIceDOCX
                 Dim sName As String = ExtractJSONfield("NAME", sLine)
                 If sName <> "" Then
                     _sProject = ExtractJSONfield("PROJECT", sLine)
+                    If pelritoUtils.GetConfigSetting("DXFLINEWALKING") = "1" Or _sProject = "LineWalks" Then _gLineWalking = True
                     sFOID = sName
                 End If
             Else
@@ -894,12 +903,12 @@ Public Class clsJFLtoIceDOCX
 
                     DocPara = DocSec.Body.ChildObjects.Item(iChild)
 
-                    If bFirst Then
+                    If bFirst And DocPara.Text = "" Then
                         DocSec.Paragraphs.Remove(DocPara)
 
                         Continue Do
                     End If
-                    If DocPara.NextSibling.DocumentObjectType = Documents.DocumentObjectType.Paragraph Then
+                    If DocPara.NextSibling.DocumentObjectType = Documents.DocumentObjectType.Paragraph AndAlso CType(DocPara.NextSibling, Paragraph).Text = "" Then
                         myParagraph1 = CType(DocPara.NextSibling, Paragraph)
                         DocSec.Paragraphs.Remove(myParagraph1)
                         iChild = iChild - 1
@@ -934,6 +943,7 @@ Public Class clsJFLtoIceDOCX
             sLine = myreader.ReadLine
             sMyClass = ExtractJSONfield("_CLASS", sLine)
             If Not sMyClass.StartsWith("MarkerPost") Then Continue Do
+            iCount += 1
             bMissing = False
             bActionNeeded = False
 
@@ -1030,6 +1040,7 @@ Public Class clsJFLtoIceDOCX
                 Dim sOutput As String
                 sOutput = rd8kGeom.X.ToString("0.0") & "," & rd8kGeom.Y.ToString("0.0") & "," & sWarning & "," & sDepthThickness & "," & sFOID & "," & sStripMapNo
                 myExportWriter.WriteLine(sOutput)
+                iCount += 1
             End If
 
         Loop
@@ -1077,6 +1088,7 @@ Public Class clsJFLtoIceDOCX
             Dim sOutput As String
             sOutput = myGeom.X.ToString("0.0") & "," & myGeom.Y.ToString("0.0") & "," & sClass & "," & sFOID & "," & sStripMapNo
             myExportWriter.WriteLine(sOutput)
+            iCount += 1
 
         Loop
         myReader.Close()

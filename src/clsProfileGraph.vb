@@ -115,7 +115,7 @@ Public Class clsProfileGraph
             sLine = srJFL.ReadLine
             If sLine Is Nothing Then Exit Do
 
-            Dim sClass As String = ExtractJSONfield("_CLASS", sLine)
+            Dim sClass As String = ExtractJSONfield("_CLASS", sLine).ToUpper
             If sClass = "RD8K" Then
                 Dim sGEOM As String = ExtractJSONfield("_GEOM", sLine)
                 'make a knt class and add it to the list
@@ -218,7 +218,7 @@ Public Class clsProfileGraph
         pixBottomAxis = ySize - yMargin
 
         'define a pen now
-        Dim yInc As Integer = (ySize - yMargin * 2) / yLines
+        Dim yInc As Double = (ySize - yMargin * 2) / yLines
 
         Dim pnLineColor As New Pen(Color.Black, 1)
 
@@ -282,6 +282,8 @@ Public Class clsProfileGraph
 
         'load the chainage - depth list - wont need this in the database graph
         Dim chnlist As List(Of dPT3d) = LoadChnDepth(sJFL)
+        ' No chart without depths at two chainages at least.
+        If chnlist.Count = 0 OrElse chnlist.First.X = chnlist.Last.X Then g.Dispose() : bmp.Dispose() : Return False
 
         'now draw the graph
         Dim chnpix As List(Of Point) = ChnToPix(chnlist)
@@ -291,7 +293,6 @@ Public Class clsProfileGraph
         Dim sFormatcent As New StringFormat
         sFormatcent.Alignment = StringAlignment.Center
         sFormatcent.LineAlignment = StringAlignment.Center
-        ' Fails with an exception if no reading had a depth.
         Dim sTitle As String = "Gas Pipeline (" +
             chnlist.First.X.ToString("0") + " - " + chnlist.Last.X.ToString("0") + "m)"
 
@@ -316,9 +317,11 @@ Public Class clsProfileGraph
         g.DrawLines(pnPipe, chnpix.ToArray)
 
         g.Dispose()
+        pnLineColor.Dispose() : Pen.Dispose() : pnPipe.Dispose() : fnt.Dispose() : fnt1.Dispose()
         ' With no format given, Image.Save does not pick the encoder from the file extension.
         ' GDI+ under Mono takes the name as it is: the full path turns backslashes into separators.
         bmp.Save(IO.Path.GetFullPath(sJPG))
+        bmp.Dispose()
         Return True
     End Function
 

@@ -19,7 +19,7 @@ Public Class ChartTests
         Dim sJFL As String = Job(Rec("NAME", "Job"),
             Rec("_CLASS", "PIPE", "_GEOM", "LINESTRING (0 0 0, 100 0 0, 100 100 0, 0 100 0)"),
             Rec("_CLASS", "RD8K", "_GEOM", "POINT (0 1 0)", "Depth", "2.0"),
-            Rec("_CLASS", "RD8K", "_GEOM", "POINT (50 101 0)", "Depth", "0.65"),
+            Rec("_CLASS", "rd8k", "_GEOM", "POINT (50 101 0)", "Depth", "0.65"),
             Rec("_CLASS", "RD8K", "_GEOM", "POINT (99 50 0)", "Depth", "0.2"),
             Rec("_CLASS", "RD8K", "_GEOM", "POINT (0 99 0)"))
 
@@ -32,5 +32,18 @@ Public Class ChartTests
             Assert.True(IsLine(bmp, 170 + 2660 * 150 \ 250, 642))
             Assert.True(IsLine(bmp, 2830, 400))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Chart_NeedsDepthsAtTwoChainages()
+        For Each sReadings In {"", "0.5", "0.5,0.7"}
+            Dim sLines As New List(Of String) From {Rec("NAME", "Job")}
+            For Each sDepth In sReadings.Split({","c}, StringSplitOptions.RemoveEmptyEntries)
+                sLines.Add(Rec("_CLASS", "RD8K", "_GEOM", "POINT (5 5 0)", "Depth", sDepth))
+            Next
+
+            Assert.False(New clsProfileGraph().GenProfile(Job(sLines.ToArray), Work & "/chart.png", 3000, 800))
+            Assert.False(File.Exists(Work & "/chart.png"))
+        Next
     End Sub
 End Class

@@ -33,9 +33,12 @@ Public Class FormsTests
         Dim sOut As String = Convert(Job(Title,
             Rec("_CLASS", "RD8K", "_FOID", "LW-1", "Area", "North", "_EDITTED", "2026-12-01 10:15:00"),
             Rec("_CLASS", "PHOTO", "_FOID", "P-1", "Ref", "Pole 9"),
-            Rec("_CLASS", "PHOTO", "_FOID", "P-2", "Ref", "../escaped")))
+            Rec("_CLASS", "PHOTO", "_FOID", "P-2", "Ref", "../escaped"),
+            Rec("_CLASS", "RD8K", "_FOID", "LW-2", "Area", "../Depot")))
 
         Assert.Equal({"RD8K_LW-1_01-Dec-2026.docx"}, Names(Work & "/by/North"))
+        ' and so is a folder that a field value would take out of the configured one
+        Assert.False(Directory.Exists(Work & "/Depot"))
         ' a name that would leave the export folder is refused
         Assert.Equal({"Pole 9.docx"}, Names(sOut))
         Assert.Empty(Names(Work, "escaped*"))

@@ -37,7 +37,14 @@ Public Class HazardTests
 
     <Fact>
     Public Sub Hazards_TablesHeaderAndPdf()
+        Using myTemplate = WordprocessingDocument.Open(Data & "\Resources\HazardReport.docx", True)
+            myTemplate.MainDocumentPart.Document.Body.PrependChild(New Paragraph(New Run(New Text("Photos are linked"))))
+            myTemplate.MainDocumentPart.Document.Body.PrependChild(New Paragraph(New Run(New Text("Crew hazards"))))
+        End Using
         Dim sDOCX As String = Report("HazardReport.docx", Hazards)
+
+        ' the text ahead of the tables stays; empty paragraphs go
+        Assert.StartsWith("Crew hazards" & vbLf & "Photos are linked" & vbLf, DocText(sDOCX))
 
         Using myDoc = Open(sDOCX)
             Dim myBody As Body = myDoc.MainDocumentPart.Document.Body
@@ -54,6 +61,7 @@ Public Class HazardTests
         Assert.Equal("JobKilbegFunctional locationFL-0042-KILPatrol order4471PatrollerA WalkerDate" & Now.ToString("yyyy-MM-dd") & "Version1.06Report holdsCrew, Scantrepo", Header(sDOCX))
         Dim sPdf As String = PdfText(Work & "/report.PDF")
         Assert.Contains("Kilbeg | Functional location | FL-0042-KIL", sPdf)
+        Assert.Contains("Crew hazards" & vbLf & "Photos are linked", sPdf)
         Assert.Contains("12 | 4 | 4 | | | P40 | No | Bull in field", sPdf)
     End Sub
 

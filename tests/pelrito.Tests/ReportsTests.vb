@@ -17,7 +17,7 @@ Public Class ReportsTests
             Rec("_CLASS", "MarkerPostCP", "_FOID", "LW-7-0020", "_GEOM", "POINT (6 100 0)", "Present", "No", "StripMapNo", "S2")))
 
         Assert.Equal({"Complete.docx", "DepthOfCoverExceptionReport.docx", "MarkerPostSummary.docx", "MissingMarkerPostSummary.docx"}, Names(sOut, "*.docx"))
-        Assert.Matches("Post LW-7-0020[\s\S]*\nAppendix - RD8K\nLW-7-0011 at", DocText(sOut & "/Complete.docx"))
+        Assert.Matches("Post 0020[\s\S]*\nAppendix - RD8K\n0011 at", DocText(sOut & "/Complete.docx"))
         ' warnings under 0.9 m, alerts under 0.6 m
         Assert.Equal({"X|Y|Level|Depth|Point|Strip map", "3.0|100.0|Warning|0.89|0013|S1", "4.0|100.0|Warning|0.6|0014|S1", "5.0|100.0|Alert|0.59|0015|S1"},
                      Rows(sOut & "/DepthOfCoverExceptionReport.docx", 0))
