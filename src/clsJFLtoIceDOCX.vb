@@ -20,7 +20,7 @@ Public Class clsJFLtoIceDOCX
 
     Dim _SourceJFL As String = ""
 
-    Private Shared Function GetFromGeomtry(sFieldName As String, sGEOM As String)
+    Private Shared Function GetFromGeometry(sFieldName As String, sGEOM As String)
         Dim myPT As New pelritoMaths.dPT3d
         If sGEOM.StartsWith("POINT") Then
             myPT = pelritoMaths.WKTtoPT(sGEOM)
@@ -69,7 +69,7 @@ Public Class clsJFLtoIceDOCX
             Dim iPhotoH As Integer = 48
             Dim sImgFile As String
             Dim sImgPath As String
-            Dim iPhotoScale As Double = 1
+            Dim dPhotoScale As Double = 1
 
             Dim sjpg As String
             sjpg = getCSVField(1, sText, ":").Trim
@@ -119,7 +119,7 @@ Public Class clsJFLtoIceDOCX
 
             If File.Exists(sImgPath) Then
                 If getCharCount(sText, ":") > 2 Then iImgWidth = getCSVFieldI(2, sText, ":")
-                If getCharCount(sText, ":") > 3 Then iPhotoScale = getCSVFieldN(3, sText, ":")
+                If getCharCount(sText, ":") > 3 Then dPhotoScale = getCSVFieldN(3, sText, ":")
                 If iImgWidth <= 10 Then iImgWidth = iImgWidth * 50  ''idiot proofing to convert tenths of a page into cms
 
 
@@ -127,8 +127,8 @@ Public Class clsJFLtoIceDOCX
 
                 Dim bytes As Byte() = File.ReadAllBytes(sImgPath)
                 Dim bmpPhoto As Bitmap = LoadImageFromFileNoLocking(sImgPath)
-                If iPhotoScale <> 1 Then
-                    Dim resized As Bitmap = New Bitmap(bmpPhoto.Width, CInt(bmpPhoto.Height * iPhotoScale))
+                If dPhotoScale <> 1 Then
+                    Dim resized As Bitmap = New Bitmap(bmpPhoto.Width, CInt(bmpPhoto.Height * dPhotoScale))
                     Dim g As Graphics = Graphics.FromImage(resized)
                     g.DrawImage(bmpPhoto, 0, 0, bmpPhoto.Width, bmpPhoto.Height) '' this renders resized bitmap.
                     g.Dispose()
@@ -152,11 +152,11 @@ Public Class clsJFLtoIceDOCX
         Else
             Dim bBold As Boolean = False
             While True
-                Dim iPosCB As Integer = sText.IndexOf("{")
-                Dim iPosOB As Integer = sText.IndexOf("}", iPosCB + 1)
+                Dim iPosOB As Integer = sText.IndexOf("{")
+                Dim iPosCB As Integer = sText.IndexOf("}", iPosOB + 1)
 
-                If iPosCB = -1 Or iPosOB = -1 Then Exit While
-                Dim sToken As String = sText.Substring(iPosCB + 1, iPosOB - iPosCB - 1)
+                If iPosOB = -1 Or iPosCB = -1 Then Exit While
+                Dim sToken As String = sText.Substring(iPosOB + 1, iPosCB - iPosOB - 1)
                 Dim sField As String = ExtractJSONfield(sToken, sJSON)
 
                 If sField.Contains("|") Then
@@ -164,7 +164,7 @@ Public Class clsJFLtoIceDOCX
                 End If
 
                 If sToken = "X" Or sToken = "Y" Or sToken = "Z" Then
-                    sField = GetFromGeomtry(sToken, ExtractJSONfield("_GEOM", sJSON))
+                    sField = GetFromGeometry(sToken, ExtractJSONfield("_GEOM", sJSON))
                 End If
 
                 If sToken = "FOID" Then
@@ -180,7 +180,7 @@ Public Class clsJFLtoIceDOCX
                     sField = LookUpPostcode(ExtractJSONfield("_GEOM", sJSON))
                 End If
 
-                sText = sText.Substring(0, iPosCB) & sField & sText.Substring(iPosOB + 1)
+                sText = sText.Substring(0, iPosOB) & sField & sText.Substring(iPosCB + 1)
 
             End While
             myPara.Text = sText
@@ -842,22 +842,22 @@ Public Class clsJFLtoIceDOCX
         Else
             Dim sBit As String()
             sBit = sValue.Split("+")
-            For Each sSomething In sBit
-                c.AddParagraph.AppendHyperlink(mkLink(sSomething), ShortenName(sSomething), HyperlinkType.WebLink)
+            For Each sPhoto In sBit
+                c.AddParagraph.AppendHyperlink(mkLink(sPhoto), ShortenName(sPhoto), HyperlinkType.WebLink)
             Next
         End If
     End Sub
     Private Sub ConvertTabletoDOCX(sRPT As String, sTemplate As String, sDOCX As String, iSection As Integer, iTable As Integer)
 
-        Dim aTable As New Document
-        aTable.LoadFromFile(sTemplate)
+        Dim myDoc As New Document
+        myDoc.LoadFromFile(sTemplate)
         Dim aList As System.Collections.Generic.List(Of String)
 
         aList = ReadAllLines(sRPT)
         Dim myTable As Table
         Dim myRow As TableRow
-        If aTable.Sections(iSection).Tables.Count > iTable Then
-            myTable = aTable.Sections(iSection).Tables(iTable)
+        If myDoc.Sections(iSection).Tables.Count > iTable Then
+            myTable = myDoc.Sections(iSection).Tables(iTable)
             Dim iNumRows As Integer = myTable.Rows.Count
 
 
@@ -878,7 +878,7 @@ Public Class clsJFLtoIceDOCX
             myTable.Rows.RemoveAt(iNumRows - 1)
         End If
 
-        aTable.SaveToFile(sDOCX)
+        myDoc.SaveToFile(sDOCX)
 
     End Sub
 
@@ -1031,9 +1031,9 @@ Public Class clsJFLtoIceDOCX
 
             Dim sWarning As String = ""
             If sDepthThickness <> "" Then
-                Dim dTick As Double = ToDouble(sDepthThickness)
-                If dTick < 0.9 Then sWarning = "Warning"
-                If dTick < 0.6 Then sWarning = "Alert"
+                Dim dDepth As Double = ToDouble(sDepthThickness)
+                If dDepth < 0.9 Then sWarning = "Warning"
+                If dDepth < 0.6 Then sWarning = "Alert"
             End If
 
             If sWarning <> "" Then

@@ -239,26 +239,26 @@ Public Class clsProfileGraph
         sFormatfar.Alignment = StringAlignment.Far
         sFormatfar.LineAlignment = StringAlignment.Center
 
-        For imp As Integer = 0 To yLines
+        For iLine As Integer = 0 To yLines
 
-            If imp < 12 Then
+            If iLine < 12 Then
                 pnLineColor.Color = Color.Red
-            ElseIf imp < 19 Then
+            ElseIf iLine < 19 Then
                 pnLineColor.Color = Color.Yellow
             Else
                 pnLineColor.Color = Color.Lime
             End If
 
-            Dim yloc As Integer = pixBottomAxis - (imp * yInc)
+            Dim yloc As Integer = pixBottomAxis - (iLine * yInc)
             g.DrawLine(pnLineColor, xStart, yloc, xEnd, yloc)
 
-            Dim dist As Integer = imp * 50 'millimetres
+            Dim dist As Integer = iLine * 50 'millimetres
             Dim sDist As String = dist.ToString + "mm"
-            If imp = 0 Then sDist = "Top of Pipe - 0mm"
-            If imp = yLines Then sDist = ">" + sDist
+            If iLine = 0 Then sDist = "Top of Pipe - 0mm"
+            If iLine = yLines Then sDist = ">" + sDist
 
             ' Labels go on even lines only (every 100 mm), on both sides of the chart.
-            If isOdd(imp) = False Then
+            If isOdd(iLine) = False Then
                 g.DrawString(sDist, fnt, Brushes.Black, xEnd + 4, yloc, sFormatnear)
                 g.DrawString(sDist, fnt, Brushes.Black, xStart - 4, yloc, sFormatfar)
             End If
@@ -268,17 +268,17 @@ Public Class clsProfileGraph
         ' The pipe drawing sits 4 px below the zero-depth axis.
         Dim yPipeTop As Integer = pixBottomAxis + 4
 
-        Dim Pen As New Pen(Color.DarkKhaki, 4)
+        Dim pnPipeEnd As New Pen(Color.DarkKhaki, 4)
 
         'draw the pipe
         g.FillRectangle(New SolidBrush(Color.DarkKhaki),
                         New Rectangle(xStart + PipeSize / 2, yPipeTop, iGraphAreaX - PipeSize, PipeSize))
 
         g.FillEllipse(New SolidBrush(Color.Black), New Rectangle(xStart, yPipeTop, PipeSize, PipeSize))
-        g.DrawEllipse(Pen, New Rectangle(xStart, yPipeTop, PipeSize, PipeSize))
+        g.DrawEllipse(pnPipeEnd, New Rectangle(xStart, yPipeTop, PipeSize, PipeSize))
 
         g.FillEllipse(New SolidBrush(Color.Black), New Rectangle(xEnd - PipeSize, yPipeTop, PipeSize, PipeSize))
-        g.DrawEllipse(Pen, New Rectangle(xEnd - PipeSize, yPipeTop, PipeSize, PipeSize))
+        g.DrawEllipse(pnPipeEnd, New Rectangle(xEnd - PipeSize, yPipeTop, PipeSize, PipeSize))
 
         'load the chainage - depth list - wont need this in the database graph
         Dim chnlist As List(Of dPT3d) = LoadChnDepth(sJFL)
@@ -317,7 +317,7 @@ Public Class clsProfileGraph
         g.DrawLines(pnPipe, chnpix.ToArray)
 
         g.Dispose()
-        pnLineColor.Dispose() : Pen.Dispose() : pnPipe.Dispose() : fnt.Dispose() : fnt1.Dispose()
+        pnLineColor.Dispose() : pnPipeEnd.Dispose() : pnPipe.Dispose() : fnt.Dispose() : fnt1.Dispose()
         ' With no format given, Image.Save does not pick the encoder from the file extension.
         ' GDI+ under Mono takes the name as it is: the full path turns backslashes into separators.
         bmp.Save(IO.Path.GetFullPath(sJPG))
