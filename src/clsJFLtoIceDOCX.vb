@@ -55,8 +55,6 @@ Public Class clsJFLtoIceDOCX
         Dim sText As String = myPara.Text
 
         Dim sReturn As String
-        Dim dImageHeight As Double = 4
-        Dim iImageWidth As Integer = 0
 
         If sText.Contains("{") = False Then Return sText
 
@@ -66,7 +64,6 @@ Public Class clsJFLtoIceDOCX
         ''''''''''''''''''''''''''''
         If sText.Contains("{IMAGE") Then
             Dim iImgWidth As Integer = 200
-            Dim iPhotoH As Integer = 48
             Dim sImgFile As String
             Dim sImgPath As String
             Dim dPhotoScale As Double = 1
@@ -146,7 +143,6 @@ Public Class clsJFLtoIceDOCX
 
             '' empty out the text after the image created
             sText = ""
-            iImageWidth = 0
 
             '' now look for other fields
         Else
@@ -410,7 +406,7 @@ Public Class clsJFLtoIceDOCX
         If iFileCount = 0 Then
             Dim sTemplateFolder As String = pelrito.pelritoUtils.GetMyDaldarixFormsFolder() & "\Templates"
             If IO.Directory.Exists(sTemplateFolder) Then
-                sFiles = Directory.GetFiles(pelrito.pelritoUtils.GetMyDaldarixFormsFolder() & "\Templates", "*" & sCLASS & "*.docx")
+                sFiles = Directory.GetFiles(sTemplateFolder, "*" & sCLASS & "*.docx")
                 iFileCount = sFiles.Count
             End If
         End If
@@ -526,7 +522,6 @@ Public Class clsJFLtoIceDOCX
         _SourceJFL = sJFL
         sExportFolder = Path.GetDirectoryName(sDOCX) & "\" & Path.GetFileNameWithoutExtension(sDOCX) & "_Files"
 
-        Dim iForms As Integer = 0
 
         Dim sNewDOCXFilenameField As String = GetConfigSetting("DOCXFILENAMEFIELD")
 
@@ -541,8 +536,7 @@ Public Class clsJFLtoIceDOCX
         Dim sUseSingleDoc As String
         sUseSingleDoc = pelritoUtils.GetConfigSetting("USESINGLEDOC")
         If sUseSingleDoc <> "" Then
-            Dim sAmmendedJFL As String = CombineToSingleRecord(sJFL, sUseSingleDoc)
-            sJFL = sAmmendedJFL
+            sJFL = CombineToSingleRecord(sJFL, sUseSingleDoc)
         End If
         myReader = New StreamReader(sJFL)
 
@@ -622,11 +616,9 @@ Public Class clsJFLtoIceDOCX
 
         If pelritoUtils.GetConfigSetting("DXFLINEWALKING") = "1" Or _sProject = "LineWalks" Then
             _gLineWalking = True
-            iForms = 1
             CompileMasterLineWalkingDocument(sExportFolder)
             GenerateSummaryFiles(sJFL, sExportFolder)
         ElseIf File.Exists(sMasterTemplate) Then
-            iForms = 2
             CompileMasterOrderedDocument(sExportFolder)
         End If
 
@@ -729,11 +721,8 @@ Public Class clsJFLtoIceDOCX
         myDocument.LoadFromFile(sMaster)
 
 
-        Dim sLastFirst As String = ""
-        Dim sLastSurname As String = ""
 
         For Each sFile In afiles
-            Dim sFilename As String = Path.GetFileName(sFile)
             Dim myAppend As New Document
             myAppend.LoadFromFile(sFile)
             myDocument.ImportContent(myAppend)
@@ -772,7 +761,6 @@ Public Class clsJFLtoIceDOCX
         End If
 
         Dim sLastClass As String = ""
-        Dim iNum As Integer
         Dim sClass As String = ""
 
         '' add sections and move sections through
@@ -786,9 +774,8 @@ Public Class clsJFLtoIceDOCX
 
             If sClass <> "" Then
                 If sLastClass <> sClass And sLastClass <> "" Then
-                    'need to insert new section for a new class and reset count
+                    'need to insert new section for a new class
                     myDocument.AddSection.AddParagraph.AppendText("Appendix - " & sClass)
-                    iNum = 0
                 End If
 
                 Dim myAppend As New Document

@@ -56,12 +56,9 @@ Public Class clsProfileGraph
                 ' origin. Later distances are straight-line XY distances from it.
                 If FirstPoint.X = 0 Then FirstPoint.clone(dptGeom)
 
-                Dim dx As Double
-
                 Dim clsRD As New RDdataClass
-                dx = GetDist(FirstPoint.X, FirstPoint.Y, dptGeom.X, dptGeom.Y)
                 'find the distance up the line using only x and y
-                clsRD.dDistFromFirstPoint = dx
+                clsRD.dDistFromFirstPoint = GetDist(FirstPoint.X, FirstPoint.Y, dptGeom.X, dptGeom.Y)
                 clsRD.sJSN = sLine
 
                 _RDData.Add(clsRD)
@@ -82,20 +79,14 @@ Public Class clsProfileGraph
             'sort the list first
             _RDData = (From x In _RDData Order By x.dDistFromFirstPoint).ToList
 
-            If True Then
-                'clone the alignment here quick to the master list
-                For Each knt As RDdataClass In _RDData
-                    Dim sGEOM As String = ExtractJSONfield("_GEOM", knt.sJSN)
-                    Dim dPT As New dPT3d(sGEOM)
-                    _dptAlignment.Add(dPT)
-                Next
+            'clone the alignment here quick to the master list
+            For Each knt As RDdataClass In _RDData
+                Dim sGEOM As String = ExtractJSONfield("_GEOM", knt.sJSN)
+                Dim dPT As New dPT3d(sGEOM)
+                _dptAlignment.Add(dPT)
+            Next
 
-                If _dptAlignment.Count > 0 Then
-                    Return True
-                Else
-                    Return False
-                End If
-            End If
+            Return _dptAlignment.Count > 0
         End If
     End Function
 
