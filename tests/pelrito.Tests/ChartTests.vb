@@ -1,4 +1,4 @@
-' Job 14: the depth-of-cover chart. At 3000 x 800 the chart spans x 170 to 2830, and depth d sits
+' The depth-of-cover chart. At 3000 x 800 the chart spans x 170 to 2830, and depth d sits
 ' at y = 750 - d / 1.3 * 700.
 Public Class ChartTests
     Inherits JobTest

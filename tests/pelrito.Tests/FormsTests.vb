@@ -1,4 +1,4 @@
-' Jobs 1 to 9: forms from the records of a job file.
+' Forms from the records of a job file.
 Public Class FormsTests
     Inherits JobTest
 

@@ -1,4 +1,4 @@
-' Job 13: the hazard report and its PDF.
+' The hazard report and its PDF.
 Imports System.Diagnostics
 
 Public Class HazardTests

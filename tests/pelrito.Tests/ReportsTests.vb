@@ -1,4 +1,4 @@
-' Jobs 10 to 14: line walking, the title block, form templates, the hazard report and the chart.
+' Line walking, the title block, form templates, the hazard report and the chart.
 Imports System.Windows.Forms
 
 Public Class ReportsTests
