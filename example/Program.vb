@@ -20,6 +20,9 @@ Module Program
     <STAThread>
     Function Main(args As String()) As Integer
         Dim sCommand As String = If(args.Length > 0, args(0), "")
+        ' full paths, as the desktop program's file dialogs give them: MONO_IOMAP maps the backslashes
+        ' that the library joins only in full paths
+        args = args.Select(Function(a, i) If(i = 0, a, Path.GetFullPath(a))).ToArray
         Dim myConverter As New clsJFLtoIceDOCX
         AddHandler myConverter.eRequestMap, AddressOf DrawMap
         Select Case sCommand & "/" & args.Length
